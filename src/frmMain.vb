@@ -4,7 +4,9 @@ Imports System.ComponentModel
 Imports System.IO.Ports
 
 Public Class frmMain
-    Declare Function GetTickCount Lib "kernel32" Alias "GetTickCount" () As Long
+    Function GetTickCount() As Long
+        Return Environment.TickCount
+    End Function
 
     Public mytimer As New System.Timers.Timer
 
@@ -46,12 +48,14 @@ Public Class frmMain
         ToolStripProgressBar1.Visible = False
 
         Me.Text = Titel
+        Hide()                                  'Show() alone does not map the window while it loads (Mono)
         Show()
 
         DriverDIR = Application.StartupPath & "\driver\"
         If Not Directory.Exists(DriverDIR) Then MkDir(DriverDIR)
 
         frmSettings.ShowDialog(Me)
+        Enabled = True                          'Mono leaves the owner disabled when the dialog only hides
 
         BringToFront()
 
@@ -445,7 +449,7 @@ Public Class frmMain
             Dim t = GetTickCount() + 300
             While (GetTickCount() < t) And
                    InStr(ans.response, Chr(3)) = 0
-                ans.response += ComPort.ReadExisting()
+                If ComPort.BytesToRead > 0 Then ans.response += ComPort.ReadExisting()      'Mono's ReadExisting waits while nothing is there
             End While
             ' The checks run in this order: an ACK (Chr 6) anywhere counts as success even without
             ' ETX or checksum, then NAK (Chr 21), then a missing ETX as timeout, then the

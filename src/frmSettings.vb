@@ -75,7 +75,7 @@ Public Class frmSettings
     Me.ComChecker.Interval = 1000
 
     ' Add an event handler for the Tick event.
-    AddHandler Me.ComChecker.Tick, AddressOf _
+    AddHandler Me.ComChecker.Tick, _
     Sub(a, e) WatchComPorts()
 
     ' Start the timer.
