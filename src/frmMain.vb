@@ -143,10 +143,11 @@ Public Class frmMain
 
         Dim Filenam As String = DriverDIR + "az" + AZ.ToString + ".drv"
         ' DownloadAZDriver is an Async Sub and returns at its first Await; this loop pumps
-        ' messages until the download reports failure through UrlFound or the file appears.
+        ' messages until the download reports through UrlFound, once the file is written.
         If Dir(Filenam, FileAttribute.Normal) = "" Then
+            UrlFound = TriState.UseDefault
             DownloadAZDriver(AZ)
-            While (UrlFound = TriState.UseDefault) And (Dir(Filenam, FileAttribute.Normal) = "")
+            While UrlFound = TriState.UseDefault
                 Application.DoEvents()
             End While
             If (UrlFound = TriState.False) Then
@@ -180,7 +181,7 @@ Public Class frmMain
             'The Global parameters are read from the AZ driver. If no driver exist, the parameters will be read still.
             GParInfo(1).Min = 0
             GParInfo(1).Max = 1
-            GParInfo(1).Prot = "?ENA="
+            GParInfo(1).Prot = "?ENA"
             GParInfo(1).Name = "Enable Output"
 
             Gerät.GParCnt = 1
@@ -1067,7 +1068,7 @@ Public Class frmMain
     ''' the file appearing in DriverDIR.
     ''' </summary>
     Public Async Sub DownloadAZDriver(AZ As Integer)
-        Dim url = "https://drivers.example/driver/az" + AZ.ToString + ".drv"
+        Dim url = Ini.GetVal("DRIVER", "URL", "https://drivers.example/driver/", "") + "az" + AZ.ToString + ".drv"
         Dim dest As String = DriverDIR & ("az" + AZ.ToString + ".drv")
         Await DownloadAndSave(url, dest)
     End Sub
@@ -1075,8 +1076,8 @@ Public Class frmMain
     Private Async Function DownloadAndSave(sourceFile As String, dest As String) As Task
         Dim downloaded = Await GetFileStream(sourceFile)
         If downloaded IsNot Stream.Null Then
-            UrlFound = TriState.True
             Await SaveStream(downloaded, dest)
+            UrlFound = TriState.True
         Else
             UrlFound = TriState.False
         End If
