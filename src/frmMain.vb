@@ -171,7 +171,7 @@ Public Class frmMain
                 End If
             Loop Until IsNumeric(ZPAr) AndAlso ((ZPAr >= 1) And (ZPAr <= 10))
 
-            For i = 1 To ZPAr                  'Add n# of ???? - Parameter
+            For i = 1 To CInt(ZPAr)            'Add n# of ???? - Parameter
                 ZParInfo(i).Name = ""
                 ZParInfo(i).Min = 0
                 ZParInfo(i).Max = 10000
@@ -265,7 +265,7 @@ Public Class frmMain
                     For k = 1 To Gerät.ZonCnt
                         ' -4711 marks a value that could not be read and is shown as "???". Cells
                         ' with Min = Max are read-only and blue.
-                        row.Cells(k - 1).Value = If((Gerät.ZPar(k, j) = -4711), "???", Gerät.ZPar(k, j))
+                        row.Cells(k - 1).Value = If((Gerät.ZPar(k, j) = -4711), "???", CStr(Gerät.ZPar(k, j)))    'text, as Mono parses an edit by the value's type before validating
                         'Define the minimum and maximum allowable values
                         row.Cells(k - 1).ReadOnly = (ZParInfo(j).Min = ZParInfo(j).Max)
 
