@@ -153,7 +153,7 @@ Public Class DeviceTests
     <Fact>
     Sub Without_a_driver_the_number_of_parameters_is_asked()
         Run(Sub()
-                Start("DriverServer.exe", "port=8650")
+                Serve()
                 Dim main As New frmMain
                 Expect("Please contact your support", Press("OK"))
                 Expect("-", Type("abc", "OK"))

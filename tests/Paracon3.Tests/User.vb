@@ -13,7 +13,7 @@ Module User
     Public Const Port = "/dev/ttyUSB9"
     Public Said As New List(Of String)
     Private Steps As New List(Of KeyValuePair(Of String, Action(Of Form)))
-    Private Started As New List(Of Process)
+    Private Started As New List(Of Process), Server As Process
     Private WithEvents Clock As Windows.Forms.Timer
 
     Function Here(name As String) As String
@@ -73,12 +73,22 @@ Module User
     End Sub
 
     ''' <summary>Starts a stand-in from stubs/ and waits for its first line, which says it is ready.</summary>
-    Sub Start(exe As String, args As String)
+    Function Start(exe As String, args As String) As Process
         Dim info As New ProcessStartInfo("mono", Here(exe) & " " & args) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         info.EnvironmentVariables.Remove("LD_PRELOAD")
         Dim p = Process.Start(info)
-        Started.Add(p)
         p.StandardOutput.ReadLine()
+        Return p
+    End Function
+
+    ''' <summary>
+    ''' The stand-in driver server, one for all tests: Mono keeps the program's connections to it
+    ''' open from one test to the next.
+    ''' </summary>
+    Sub Serve()
+        If Server IsNot Nothing Then Return
+        Server = Start("DriverServer.exe", "port=8650")
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() Server.Kill()
     End Sub
 
     ''' <summary>
@@ -87,9 +97,9 @@ Module User
     ''' the driver folder already.
     ''' </summary>
     Function Connect(Optional args As String = "", Optional server As Boolean = False) As frmMain
-        Start("FE3Controller.exe", args & " port=" & Port & " zones=4")
+        Started.Add(Start("FE3Controller.exe", args & " port=" & Port & " zones=4"))
         If server Then
-            Start("DriverServer.exe", "port=8650")
+            Serve()
         Else
             Directory.CreateDirectory(Here("driver"))
             File.Copy(Here("drivers/az1346.drv"), Here("driver/az1346.drv"))
