@@ -3,19 +3,23 @@ Imports System.IO
 Public Class ProgramTests
     <Fact>
     Sub Frames_carry_the_sum_of_their_characters_as_checksum()
-        Dim main As New frmMain
-        Assert.Equal("AB83" & Chr(3), main.AddChecksum("AB"))
-        Assert.True(main.CheckChecksum(main.AddChecksum("G01A0004")))
-        Assert.False(main.CheckChecksum("G01A000499" & Chr(3)))
-        Assert.True(main.CheckChecksum(Chr(6)))
+        Run(Sub()
+                Dim main As New frmMain
+                Assert.Equal("AB83" & Chr(3), main.AddChecksum("AB"))
+                Assert.True(main.CheckChecksum(main.AddChecksum("G01A0004")))
+                Assert.False(main.CheckChecksum("G01A000499" & Chr(3)))
+                Assert.True(main.CheckChecksum(Chr(6)))
+            End Sub)
     End Sub
 
     <Fact>
     Sub Status_words_decode_to_flags_and_mode()
-        Dim main As New frmMain
-        Assert.Equal("OK" & vbNewLine & "Mode:= PID", main.Status(65))
-        Assert.Equal("LO-Alarm" & vbNewLine & "Sensor Break" & vbNewLine & "Pos. Deviation" & vbNewLine & "Mode:= Standby", main.Status(2 + 8 + 1024 + 96))
-        Assert.Equal("Mode:= OFF", main.Status(0))
+        Run(Sub()
+                Dim main As New frmMain
+                Assert.Equal("OK" & vbNewLine & "Mode:= PID", main.Status(65))
+                Assert.Equal("LO-Alarm" & vbNewLine & "Sensor Break" & vbNewLine & "Pos. Deviation" & vbNewLine & "Mode:= Standby", main.Status(2 + 8 + 1024 + 96))
+                Assert.Equal("Mode:= OFF", main.Status(0))
+            End Sub)
     End Sub
 
     <Fact>

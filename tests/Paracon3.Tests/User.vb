@@ -20,7 +20,10 @@ Module User
         Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name)
     End Function
 
-    ''' <summary>The one UI thread of all tests (Mono posts async continuations to the first one).</summary>
+    ''' <summary>
+    ''' The one UI thread of all tests, where every form is made: Mono posts the program's async
+    ''' continuations to the thread that made the first control.
+    ''' </summary>
     Private Work As New Concurrent.BlockingCollection(Of Action)
     Private UI As Thread = StartUI()
 
