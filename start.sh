@@ -12,6 +12,7 @@ ini=build/Paracon3/Paracon3.ini
 grep -q '^\[DRIVER\]' "$ini" 2>/dev/null || printf '[DRIVER]\nURL=http://127.0.0.1:8642/driver/\n' >> "$ini"
 mono build/DriverServer/DriverServer.exe port=8642 & server=$!
 mono build/FE3Controller/FE3Controller.exe "$@" & controller=$!
-trap 'kill $server $controller' EXIT
+port=$(printf '%s\n' port=/dev/ttyUSB0 "$@" | sed -n 's/^port=//p' | tail -n 1)
+trap 'kill $server $controller; rm -f "$port"' EXIT
 sleep 1
 MONO_IOMAP=all LD_PRELOAD="$PWD/build/ptyserial.so" mono build/Paracon3/Paracon3.exe
