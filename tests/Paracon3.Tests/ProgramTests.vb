@@ -25,7 +25,7 @@ Public Class ProgramTests
     <Fact>
     Sub Start_offline_then_views_settings_menu_and_exit()
         Run(Sub()
-                Expect("Settings", Press("Start"))
+                Expect("Settings", StartOffline())
                 Dim main = Launch()
                 Assert.Equal("PARACON 3 [OFFLINE]", main.Text)
                 Assert.False(main.btnReceive.Enabled Or main.btnStandardPar.Enabled Or main.mnuDebug.Enabled)
@@ -52,8 +52,10 @@ Public Class ProgramTests
     <Fact>
     Sub Settings_chosen_are_read_back_at_the_next_start()
         Run(Sub()
+                Start("FE3Controller.exe", "port=" & Port).Kill()
                 Dim settings = Global.Paracon3.My.MyProject.Forms.frmSettings
                 settings.Show()
+                settings.cmb_ComPort.SelectedItem = Port
                 settings.ComboBox2.SelectedIndex = 0
                 settings.cmb_Address.SelectedIndex = 4
                 settings.SaveSettings()
@@ -64,7 +66,7 @@ Public Class ProgramTests
                 again.Show()
                 Assert.Equal(9600, again.ComboBox2.SelectedItem)
                 Assert.Equal("Address 5", again.cmb_Address.SelectedItem)
-                Assert.Equal("[OFFLINE]", again.cmb_ComPort.SelectedItem)
+                Assert.Equal(Port, again.cmb_ComPort.SelectedItem)
                 Assert.Contains("FE3ADDRESS=5", File.ReadAllLines(Path.ChangeExtension(Application.ExecutablePath, ".ini")))
             End Sub)
     End Sub

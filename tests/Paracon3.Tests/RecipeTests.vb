@@ -87,7 +87,7 @@ Public Class RecipeTests
         Run(Sub()
                 Directory.CreateDirectory(Here("driver"))
                 IO.File.Copy(Here("drivers/az1346.drv"), Here("driver/az1346.drv"))
-                Expect("Settings", Press("Start"))
+                Expect("Settings", StartOffline())
                 Dim main = Launch()
                 Open(main, "[DEVICE]", "AZ=1346", "KAN=2", "PAR=5", "[GLOBAL]", "?UNI,Temperature Unit=1", "[PARAMETER]",
                      "P00,Setpoint=150,160", "P03,Sensor Type=3,4")

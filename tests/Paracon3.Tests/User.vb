@@ -148,6 +148,17 @@ Module User
         Return Nothing
     End Function
 
+    ''' <summary>Chooses "[OFFLINE]" in Settings as its drop-down does, then presses Start.</summary>
+    Function StartOffline() As Action(Of Form)
+        Return Sub(f)
+                   Dim settings As frmSettings = f
+                   settings.cmb_ComPort.SelectedIndex = 0
+                   settings.SetOnline(False)
+                   settings.SaveSettings()
+                   Press("Start")(f)
+               End Sub
+    End Function
+
     ''' <summary>Notes what the box says in Said, then presses one of its buttons.</summary>
     Function Press(button As String) As Action(Of Form)
         Return Sub(f)
