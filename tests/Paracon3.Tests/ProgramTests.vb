@@ -52,7 +52,7 @@ Public Class ProgramTests
     <Fact>
     Sub Settings_chosen_are_read_back_at_the_next_start()
         Run(Sub()
-                Start("FE3Controller.exe", "port=" & Port).Kill()
+                Device("")
                 Dim settings = Global.Paracon3.My.MyProject.Forms.frmSettings
                 settings.Show()
                 settings.cmb_ComPort.SelectedItem = Port

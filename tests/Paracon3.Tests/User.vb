@@ -100,7 +100,7 @@ Module User
     ''' the driver folder already.
     ''' </summary>
     Function Connect(Optional args As String = "", Optional server As Boolean = False) As frmMain
-        Started.Add(Start("FE3Controller.exe", args & " port=" & Port & " zones=4"))
+        Device(args)
         If server Then
             Serve()
         Else
@@ -111,6 +111,11 @@ Module User
         Expect("Settings", Press("Start"))
         Return Launch()
     End Function
+
+    ''' <summary>A stand-in controller on Port, ended with the test.</summary>
+    Sub Device(args As String)
+        Started.Add(Start("FE3Controller.exe", args & " port=" & Port & " zones=4"))
+    End Sub
 
     Function Launch() As frmMain
         Dim main = Global.Paracon3.My.MyProject.Forms.frmMain
