@@ -926,13 +926,13 @@ Public Class frmMain
                     Next
                 ElseIf header.StartsWith("P") Then
                     ' The two digits after "P" give the parameter row; the values after the last
-                    ' "=" are per zone in order.
+                    ' "=" are per zone in order, and zones the recipe has no value for keep theirs.
                     Dim j = CInt(Mid(header, 2, 2))
                     Dim chg = ZParInfo(j).Min = ZParInfo(j).Max
                     Dim aa = Split(header, "=")
                     Dim a = aa(aa.Count - 1).Split(",")              'Split("?ZIN=1888", "=")
                     If (Not chg Or Not Online) Then
-                        For k = 1 To Gerät.ZonCnt
+                        For k = 1 To Math.Min(Gerät.ZonCnt, a.Length)
                             If Gerät.ZPar(k, j) <> a(k - 1) Then
                                 tab_Zone.Rows(j).Cells(k - 1).Value = a(k - 1)
                                 If Online Then

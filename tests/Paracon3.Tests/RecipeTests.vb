@@ -46,7 +46,7 @@ Public Class RecipeTests
                 Assert.False(main.btnSend.Enabled)
 
                 Expect("'recipe.pc3' loaded successfully.", Press("OK"))
-                Open(main, "[DEVICE]", "AZ=1346", "[PARAMETER]", "P02,Cooling Rate=0,0,5000,0")
+                Open(main, "[DEVICE]", "AZ=1346", "KAN=3", "[PARAMETER]", "P02,Cooling Rate=0,0,5000")
                 Expect("Info:", Press("OK"))
                 main.btnSend.PerformClick()
                 Assert.Equal(Color.Red, main.tab_Zone(2, 2).Style.BackColor)
