@@ -285,7 +285,7 @@ Public Class frmMain
                 .Columns(0).HeaderText = "Value"
                 .Columns(0).SortMode = DataGridViewColumnSortMode.NotSortable
                 'Set Row-Headers with Par-Names
-                .Rows.Add(Gerät.GParCnt)
+                If Gerät.GParCnt > 0 Then .Rows.Add(Gerät.GParCnt)
                 For r = 1 To Gerät.GParCnt
                     .Rows(r - 1).HeaderCell.Value = GParInfo(r).Name
                     .Rows(r - 1).Cells(0).Value = If((Val(Gerät.GPar(r)) = -4711), "???", Gerät.GPar(r))
@@ -293,7 +293,7 @@ Public Class frmMain
                     .Rows(r - 1).Cells(0).ReadOnly = (GParInfo(r).Min = GParInfo(r).Max)
                     .Rows(r - 1).Cells(0).Style.ForeColor = IIf(GParInfo(r).Min = GParInfo(r).Max, ForeColor.Blue, ForeColor.Black)
                 Next
-                tab_Global.AutoResizeRowHeadersWidth(DataGridViewRowHeadersWidthSizeMode.AutoSizeToAllHeaders)
+                If Gerät.GParCnt > 0 Then tab_Global.AutoResizeRowHeadersWidth(DataGridViewRowHeadersWidthSizeMode.AutoSizeToAllHeaders)     'Mono throws on a grid without rows
 
             End With
 

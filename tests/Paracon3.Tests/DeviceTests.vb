@@ -147,6 +147,11 @@ Public Class DeviceTests
                 Assert.Equal({False, False, True}, main.tab_Zone.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells(0).ReadOnly))
                 Assert.Equal({"Unit", "Tune"}, main.tab_Global.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.HeaderCell.Value))
                 Assert.True(main.tab_Global(0, 1).ReadOnly)
+
+                File.WriteAllLines(Here("driver/az78.drv"), {"@P01,Rate,0,10"})
+                main.ReadAZDriver(78)
+                main.FillTables()
+                Assert.Equal({2, 0}, {main.tab_Zone.Rows.Count, main.tab_Global.Rows.Count})
             End Sub)
     End Sub
 
