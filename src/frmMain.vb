@@ -83,6 +83,9 @@ Public Class frmMain
                     If ans.response > 99 Then  'Only 99 zones are supported because the NAV Byte was not transferred with >= 3 Digits
                         MyMessageBox("Unit has " & ans.response & " zones, but Paracon only supports devices up to 99 Zones", "ERROR", , MessageBoxIcon.Error)
                         Online = False
+                        btnReceive.Enabled = False
+                        btnStandardPar.Enabled = False
+                        mnuDebug.Enabled = False
                         Me.Text = Titel & " [OFFLINE]"
                         tab_Zone.BringToFront()
                         Exit Sub

@@ -25,6 +25,7 @@ Public Class DeviceTests
                 Dim main = Connect("zones=120")
                 Assert.Equal("PARACON 3 [OFFLINE]", main.Text)
                 Assert.Equal({"Unit has 0120 zones, but Paracon only supports devices up to 99 Zones"}, Said)
+                Assert.False(main.btnReceive.Enabled Or main.btnStandardPar.Enabled Or main.mnuDebug.Enabled)
                 Assert.Equal(0, main.tab_Zone.Rows.Count)
             End Sub)
     End Sub
