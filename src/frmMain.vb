@@ -842,7 +842,8 @@ Public Class frmMain
     ''' Lines are handled in file order, so AZ, KAN and PAR from [DEVICE] take effect before any
     ''' values. Offline they load the driver and resize the tables to match the file; online, a
     ''' different AZ or more zones or parameters than the device stops reading. Values differing
-    ''' from the device go into the grids, marked yellow when online for SendValues.
+    ''' from the device go into the grids, marked yellow when online for SendValues; offline they
+    ''' are kept as the device's values too, which SaveFile writes.
     ''' </summary>
     Sub LoadFile()
         Dim FileStream = New OpenFileDialog
@@ -869,6 +870,7 @@ Public Class frmMain
                 If header.StartsWith("AZ=") Then
                     Dim deviceNO As Integer = Split(header, "=")(1)
                     If Not Online Then
+                        Gerät.AZ = deviceNO
                         ReadAZDriver(deviceNO)
                         Continue While
                     End If
@@ -922,6 +924,8 @@ Public Class frmMain
                                 tab_Global.Rows(j - 1).Cells(0).Value = a(a.Count - 1)
                                 If Online Then
                                     tab_Global.Rows(j - 1).Cells(0).Style.BackColor = Color.Yellow
+                                Else
+                                    Gerät.GPar(j) = a(a.Count - 1)
                                 End If
                                 DidSendHead = True
                             End If
@@ -940,6 +944,8 @@ Public Class frmMain
                                 tab_Zone.Rows(j).Cells(k - 1).Value = a(k - 1)
                                 If Online Then
                                     tab_Zone.Rows(j).Cells(k - 1).Style.BackColor = Color.Yellow
+                                Else
+                                    Gerät.ZPar(k, j) = a(k - 1)
                                 End If
                                 DidSendHead = True
                             End If

@@ -95,6 +95,14 @@ Public Class RecipeTests
                 Assert.Equal({"150", "160", "3", "1"}, {main.tab_Zone(0, 0).Value, main.tab_Zone(1, 0).Value, main.tab_Zone(0, 3).Value, main.tab_Global(0, 1).Value})
                 Assert.NotEqual(Color.Yellow, main.tab_Zone(0, 0).Style.BackColor)
                 Assert.False(main.btnSend.Enabled)
+
+                IO.File.Delete(File)
+                Expect("Save As", Type(File, "Save"))
+                main.btnSave.PerformClick()
+                Dim saved = IO.File.ReadAllLines(File)
+                For Each line In {"AZ=1346", "?UNI,Temperature Unit=1", "P00,Setpoint=150,160", "P03,Sensor Type=3,4"}
+                    Assert.Contains(line, saved)
+                Next
             End Sub)
     End Sub
 End Class
