@@ -228,6 +228,7 @@ Public Class frmMain
                     End If
                 End If
             End While
+            f.Close()
 
             Gerät.GParCnt = GPars       'Number of GPars currently read
             Gerät.ZParCnt = ZPars       'Number of ZPars currently read
@@ -791,6 +792,7 @@ Public Class frmMain
             column.AutoSizeMode = DataGridViewAutoSizeColumnMode.AllCells
         End If
         column.Resizable = DataGridViewTriState.False
+        g.Dispose()
     End Sub
 
     Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
@@ -852,113 +854,114 @@ Public Class frmMain
         FileStream.Filter = "Paracon Recipes (.pc3)|*.pc3"
         Dim DidSendHead As Boolean = False
         If FileStream.ShowDialog = DialogResult.OK Then
-            Dim reader = New System.IO.StreamReader(FileStream.FileName)
-            Dim header As String
-            header = reader.ReadLine
-            header = Trim(header)
-            ' The first line must start with "[DEVICE]"; the later section headers fall through
-            ' all branches.
-            If Not header.StartsWith("[DEVICE]") Then
-                reader.Close()
-                MyMessageBox("Not a valid Paracon File", "Error",, MessageBoxIcon.Error)
-                reader.Close()
-                Exit Sub
-            End If
-            While Not reader.EndOfStream          'Check Heade
+            Using reader = New System.IO.StreamReader(FileStream.FileName)
+                Dim header As String
                 header = reader.ReadLine
                 header = Trim(header)
-                If header.StartsWith("AZ=") Then
-                    Dim deviceNO As Integer = Split(header, "=")(1)
-                    If Not Online Then
-                        Gerät.AZ = deviceNO
-                        ReadAZDriver(deviceNO)
-                        Continue While
-                    End If
-                    If deviceNO <> Gerät.AZ Then
-                        MyMessageBox("The file contains parameter for another type of device." & vbCrLf &
-                                     "(File: AZ" & deviceNO & ", Device: AZ" & Gerät.AZ & ")", "cannot transfer parameters",, MessageBoxIcon.Warning)
-                        Exit While
-                    End If
+                ' The first line must start with "[DEVICE]"; the later section headers fall through
+                ' all branches.
+                If Not header.StartsWith("[DEVICE]") Then
+                    reader.Close()
+                    MyMessageBox("Not a valid Paracon File", "Error",, MessageBoxIcon.Error)
+                    reader.Close()
+                    Exit Sub
                 End If
-                If header.StartsWith("TYP=") Then
-                    Gerät.Typ = Split(header, "=")(1)
-                ElseIf header.StartsWith("KAN=") Then
-                    Dim channels As Integer = (Split(header, "=")(1))
-                    If Not Online Then
-                        Gerät.ZonCnt = channels          'In case of Offline, all possible settings can be changed
-                        ReDim Gerät.ZPar(Gerät.ZonCnt, Gerät.ZParCnt)
-                        ReDim Gerät.GPar(Gerät.GParCnt)
-                        FillTables()
-                        Continue While
-                    End If
-                    If channels > Gerät.ZonCnt Then
-                        MyMessageBox("The file contains more zones than the device has." & vbCrLf &
-                                     "(File:" & channels & " Zones, Device:" & Gerät.ZonCnt & " Zones)",
-                                     "cannot transfer parameters",, MessageBoxIcon.Warning)
-                        Exit While
-                    End If
-                ElseIf header.StartsWith("PAR=") Then
-                    Dim pcnt As Integer = (Split(header, "=")(1))
-                    If Not Online Then
-                        Gerät.ZParCnt = pcnt             'In case of Offline, all possible settings can be changed
-                        ReDim Gerät.ZPar(Gerät.ZonCnt, Gerät.ZParCnt)
-                        ReDim Gerät.GPar(Gerät.GParCnt)
-                        FillTables()
-                        Continue While
-                    End If
-                    If pcnt > Gerät.ZParCnt Then
-                        MyMessageBox("The file contains more parameters than the device has." & vbCrLf &
-                                     "(File:" & pcnt & " Parameters, Device:" & Gerät.ZParCnt & " Parameters)",
-                                     "cannot transfer parameters",, MessageBoxIcon.Warning)
-                        Exit While
-                    End If
-                ElseIf header.StartsWith("?") Then
-                    ' Entry 0 has no protocol string and never matches; entry j is shown in grid
-                    ' row j - 1.
-                    For j = 0 To GParInfo.Count - 1
-                        If GParInfo(j).Prot = Split(header, ",")(0) Then
-                            Dim chg = GParInfo(j).Min = GParInfo(j).Max
-                            Dim a = Split(header, "=")              'Split("?ZIN=1888", "=")
-                            ' Offline, read-only values are taken from the file as well.
-                            If ((Gerät.GPar(j) <> a(a.Count - 1)) And (Not chg Or Not Online)) Then
-                                tab_Global.Rows(j - 1).Cells(0).Value = a(a.Count - 1)
-                                If Online Then
-                                    tab_Global.Rows(j - 1).Cells(0).Style.BackColor = Color.Yellow
-                                Else
-                                    Gerät.GPar(j) = a(a.Count - 1)
-                                End If
-                                DidSendHead = True
-                            End If
+                While Not reader.EndOfStream          'Check Heade
+                    header = reader.ReadLine
+                    header = Trim(header)
+                    If header.StartsWith("AZ=") Then
+                        Dim deviceNO As Integer = Split(header, "=")(1)
+                        If Not Online Then
+                            Gerät.AZ = deviceNO
+                            ReadAZDriver(deviceNO)
+                            Continue While
                         End If
-                    Next
-                ElseIf header.StartsWith("P") Then
-                    ' The two digits after "P" give the parameter row; the values after the last
-                    ' "=" are per zone in order, and zones the recipe has no value for keep theirs.
-                    Dim j = CInt(Mid(header, 2, 2))
-                    Dim chg = ZParInfo(j).Min = ZParInfo(j).Max
-                    Dim aa = Split(header, "=")
-                    Dim a = aa(aa.Count - 1).Split(",")              'Split("?ZIN=1888", "=")
-                    If (Not chg Or Not Online) Then
-                        For k = 1 To Math.Min(Gerät.ZonCnt, a.Length)
-                            If Gerät.ZPar(k, j) <> a(k - 1) Then
-                                tab_Zone.Rows(j).Cells(k - 1).Value = a(k - 1)
-                                If Online Then
-                                    tab_Zone.Rows(j).Cells(k - 1).Style.BackColor = Color.Yellow
-                                Else
-                                    Gerät.ZPar(k, j) = a(k - 1)
+                        If deviceNO <> Gerät.AZ Then
+                            MyMessageBox("The file contains parameter for another type of device." & vbCrLf &
+                                         "(File: AZ" & deviceNO & ", Device: AZ" & Gerät.AZ & ")", "cannot transfer parameters",, MessageBoxIcon.Warning)
+                            Exit While
+                        End If
+                    End If
+                    If header.StartsWith("TYP=") Then
+                        Gerät.Typ = Split(header, "=")(1)
+                    ElseIf header.StartsWith("KAN=") Then
+                        Dim channels As Integer = (Split(header, "=")(1))
+                        If Not Online Then
+                            Gerät.ZonCnt = channels          'In case of Offline, all possible settings can be changed
+                            ReDim Gerät.ZPar(Gerät.ZonCnt, Gerät.ZParCnt)
+                            ReDim Gerät.GPar(Gerät.GParCnt)
+                            FillTables()
+                            Continue While
+                        End If
+                        If channels > Gerät.ZonCnt Then
+                            MyMessageBox("The file contains more zones than the device has." & vbCrLf &
+                                         "(File:" & channels & " Zones, Device:" & Gerät.ZonCnt & " Zones)",
+                                         "cannot transfer parameters",, MessageBoxIcon.Warning)
+                            Exit While
+                        End If
+                    ElseIf header.StartsWith("PAR=") Then
+                        Dim pcnt As Integer = (Split(header, "=")(1))
+                        If Not Online Then
+                            Gerät.ZParCnt = pcnt             'In case of Offline, all possible settings can be changed
+                            ReDim Gerät.ZPar(Gerät.ZonCnt, Gerät.ZParCnt)
+                            ReDim Gerät.GPar(Gerät.GParCnt)
+                            FillTables()
+                            Continue While
+                        End If
+                        If pcnt > Gerät.ZParCnt Then
+                            MyMessageBox("The file contains more parameters than the device has." & vbCrLf &
+                                         "(File:" & pcnt & " Parameters, Device:" & Gerät.ZParCnt & " Parameters)",
+                                         "cannot transfer parameters",, MessageBoxIcon.Warning)
+                            Exit While
+                        End If
+                    ElseIf header.StartsWith("?") Then
+                        ' Entry 0 has no protocol string and never matches; entry j is shown in grid
+                        ' row j - 1.
+                        For j = 0 To GParInfo.Count - 1
+                            If GParInfo(j).Prot = Split(header, ",")(0) Then
+                                Dim chg = GParInfo(j).Min = GParInfo(j).Max
+                                Dim a = Split(header, "=")              'Split("?ZIN=1888", "=")
+                                ' Offline, read-only values are taken from the file as well.
+                                If ((Gerät.GPar(j) <> a(a.Count - 1)) And (Not chg Or Not Online)) Then
+                                    tab_Global.Rows(j - 1).Cells(0).Value = a(a.Count - 1)
+                                    If Online Then
+                                        tab_Global.Rows(j - 1).Cells(0).Style.BackColor = Color.Yellow
+                                    Else
+                                        Gerät.GPar(j) = a(a.Count - 1)
+                                    End If
+                                    DidSendHead = True
                                 End If
-                                DidSendHead = True
                             End If
                         Next
+                    ElseIf header.StartsWith("P") Then
+                        ' The two digits after "P" give the parameter row; the values after the last
+                        ' "=" are per zone in order, and zones the recipe has no value for keep theirs.
+                        Dim j = CInt(Mid(header, 2, 2))
+                        Dim chg = ZParInfo(j).Min = ZParInfo(j).Max
+                        Dim aa = Split(header, "=")
+                        Dim a = aa(aa.Count - 1).Split(",")              'Split("?ZIN=1888", "=")
+                        If (Not chg Or Not Online) Then
+                            For k = 1 To Math.Min(Gerät.ZonCnt, a.Length)
+                                If Gerät.ZPar(k, j) <> a(k - 1) Then
+                                    tab_Zone.Rows(j).Cells(k - 1).Value = a(k - 1)
+                                    If Online Then
+                                        tab_Zone.Rows(j).Cells(k - 1).Style.BackColor = Color.Yellow
+                                    Else
+                                        Gerät.ZPar(k, j) = a(k - 1)
+                                    End If
+                                    DidSendHead = True
+                                End If
+                            Next
+                        End If
                     End If
+                End While
+                If DidSendHead And Online Then
+                    MyMessageBox("Please use 'SEND' function to transfer changed parameters to device.", "'" + Path.GetFileName(FileStream.FileName) + "' loaded successfully.", , MessageBoxIcon.Information)
+                    btnSend.Enabled = DidSendHead
                 End If
-            End While
-            If DidSendHead And Online Then
-                MyMessageBox("Please use 'SEND' function to transfer changed parameters to device.", "'" + Path.GetFileName(FileStream.FileName) + "' loaded successfully.", , MessageBoxIcon.Information)
-                btnSend.Enabled = DidSendHead
-            End If
 
-            reader.Close()
+                reader.Close()
+            End Using
         End If
     End Sub
     Private Sub btnOpen_Click(sender As Object, e As EventArgs) Handles btnOpen.Click
@@ -1086,6 +1089,7 @@ Public Class frmMain
         Dim downloaded = Await GetFileStream(sourceFile)
         If downloaded IsNot Stream.Null Then
             Await SaveStream(downloaded, dest)
+            downloaded.Dispose()
             UrlFound = TriState.True
         Else
             UrlFound = TriState.False
