@@ -68,7 +68,8 @@ Public Class frmSettings
   ''' A Forms timer ticks on the UI thread, so WatchComPorts runs once per second without Invoke.
   ''' </summary>
   Private Sub MonitorDeviceChanges()
-    ' Create a new instance of the Timer class.
+    ' Create a new instance of the Timer class; the one of an earlier load is released.
+    If Me.ComChecker IsNot Nothing Then Me.ComChecker.Dispose()
     Me.ComChecker = New Windows.Forms.Timer()
 
     ' Set the Interval to 1000 milliseconds (1 second). 
