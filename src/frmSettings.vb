@@ -171,6 +171,7 @@ Public Class frmSettings
     Dim symbol As MessageBoxIcon = MessageBoxIcon.Question
     Dim resp As frmMain.answer
     Dim row As Integer
+    Dim address = frmMain.Gerät.BusAddress
     AbortSearch = False
     ' The loop repeats only when the scan ran through all 30 addresses, leaving row at 31; a found
     ' address or an abort ends it.
@@ -213,6 +214,10 @@ Public Class frmSettings
     cmb_ComPort.Enabled = True
     ComboBox2.Enabled = True
     cmb_Address.Enabled = True
+    If AbortSearch Then                 'nothing found: the address set before the scan stays
+      frmMain.Gerät.BusAddress = address
+      cmb_Address.SelectedIndex = address - 1
+    End If
     ' Returns True only when the user neither declined nor aborted.
     Return Not AbortSearch
   End Function
