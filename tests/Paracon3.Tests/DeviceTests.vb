@@ -178,6 +178,9 @@ Public Class DeviceTests
                 main.FillTables()
                 Assert.Equal(1, main.tab_Zone.Rows.Count)
                 Assert.Equal("Enable Output", main.tab_Global.Rows(0).HeaderCell.Value)
+                Directory.CreateDirectory(Here("driver"))
+                main.ReadAZDriver(1346)
+                Assert.Equal(5, main.Gerät.ZParCnt)
             End Sub)
     End Sub
 End Class
