@@ -273,7 +273,7 @@ Public Class frmMain
                         'Define the minimum and maximum allowable values
                         row.Cells(k - 1).ReadOnly = (ZParInfo(j).Min = ZParInfo(j).Max)
 
-                        row.Cells(k - 1).Style.ForeColor = IIf(ZParInfo(j).Min = ZParInfo(j).Max, ForeColor.Blue, ForeColor.Black)
+                        row.Cells(k - 1).Style.ForeColor = IIf(ZParInfo(j).Min = ZParInfo(j).Max, Color.Blue, Color.Black)
                     Next
                     j += 1
                 Next
@@ -295,7 +295,7 @@ Public Class frmMain
                     .Rows(r - 1).Cells(0).Value = If((Val(Gerät.GPar(r)) = -4711), "???", Gerät.GPar(r))
                     'Define the minimum and maximum allowable values
                     .Rows(r - 1).Cells(0).ReadOnly = (GParInfo(r).Min = GParInfo(r).Max)
-                    .Rows(r - 1).Cells(0).Style.ForeColor = IIf(GParInfo(r).Min = GParInfo(r).Max, ForeColor.Blue, ForeColor.Black)
+                    .Rows(r - 1).Cells(0).Style.ForeColor = IIf(GParInfo(r).Min = GParInfo(r).Max, Color.Blue, Color.Black)
                 Next
                 If Gerät.GParCnt > 0 Then tab_Global.AutoResizeRowHeadersWidth(DataGridViewRowHeadersWidthSizeMode.AutoSizeToAllHeaders)     'Mono throws on a grid without rows
 
@@ -1008,7 +1008,7 @@ Public Class frmMain
                         If Ask("K" & Format(k, "00") & "P" & Format(z, "00") & "=" &
                                Format(v, Mid("000000", 1, Gerät.ProtLen))).retcode = eRetCode.OK Then
                             Gerät.ZPar(k, z) = v
-                            tab_Zone.Rows(z).Cells(k - 1).Style.BackColor = If(z And 1, ForeColor.LightGray, ForeColor.White)
+                            tab_Zone.Rows(z).Cells(k - 1).Style.BackColor = If(z And 1, Color.LightGray, Color.White)
                         Else
                             NoError = False
                             tab_Zone.Rows(z).Cells(k - 1).Style.BackColor = System.Drawing.Color.Red
@@ -1025,7 +1025,7 @@ Public Class frmMain
                     Dim v = CInt(tmp.Value)
                     If Ask(GParInfo(z).Prot & "=" & Format(v, Mid("000000", 1, Gerät.ProtLen))).retcode = eRetCode.OK Then
                         Gerät.GPar(z) = v
-                        tmp.Style.BackColor = If((z - 1) And 1, ForeColor.LightGray, ForeColor.White)
+                        tmp.Style.BackColor = If((z - 1) And 1, Color.LightGray, Color.White)
                     Else
                         tmp.Style.BackColor = System.Drawing.Color.Red
                         NoError = False
