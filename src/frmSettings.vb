@@ -150,7 +150,7 @@ Public Class frmSettings
     Else
       If frmMain.Online Then
         Dim a = frmMain.Ask("?AZ#=")
-        If a.retcode = 0 Then
+        If a.retcode = frmMain.eRetCode.OK Then
           frmMain.Online = True
           Me.Hide()
           Exit Sub
@@ -191,7 +191,7 @@ Public Class frmSettings
           Threading.Thread.Sleep(10) 'needed for visual display of progress
           frmMain.Gerät.BusAddress = row
           resp = frmMain.Ask("?AZ#=")
-          If resp.retcode = 0 Then
+          If resp.retcode = frmMain.eRetCode.OK Then
             cmb_Address.SelectedIndex = row - 1
             SaveSettings()
             frmMain.MyMessageBox("Address " & row & " found.", "AZ" & Val(resp.response), MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button2)
