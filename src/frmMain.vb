@@ -484,7 +484,7 @@ Public Class frmMain
         Return ans
     End Function
 
-    Private Sub ToolStripButton1_Click(sender As Object, e As EventArgs) Handles btnReceive.Click
+    Private Sub btnReceive_Click(sender As Object, e As EventArgs) Handles btnReceive.Click
         Receive()
         FillTables()
     End Sub
@@ -560,7 +560,7 @@ Public Class frmMain
         ShowProcessValues(TableNr = 3)
 
     End Sub
-    Private Sub AboutToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles mnuAbout.Click
+    Private Sub mnuAbout_Click(sender As Object, e As EventArgs) Handles mnuAbout.Click
         SplashScreen1.Visible = True        ' or it gets position 0,0
         SplashScreen1.Visible = False
         SplashScreen1.Left = Me.Left + Me.Width / 2 - SplashScreen1.Width / 2
@@ -574,7 +574,7 @@ Public Class frmMain
         ToolStripStatusLabel1.Text = ""
     End Sub
 
-    Private Sub SettingsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles mnuSettings.Click
+    Private Sub mnuSettings_Click(sender As Object, e As EventArgs) Handles mnuSettings.Click
         StartUp()
     End Sub
     ''' <summary>
@@ -634,7 +634,7 @@ Public Class frmMain
         txt = txt & "Mode:= " & smod(hsm)
         Return txt
     End Function
-    Private Sub ExitToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles mnuExit.Click
+    Private Sub mnuExit_Click(sender As Object, e As EventArgs) Handles mnuExit.Click
         Close()
     End Sub
     ''' <summary>
@@ -1046,7 +1046,7 @@ Public Class frmMain
     ''' Raw command console: each entry goes through Ask, so it gets the bus-address prefix unless
     ''' it starts with "G"; empty input or Cancel ends the loop.
     ''' </summary>
-    Private Sub DebugToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles mnuDebug.Click
+    Private Sub mnuDebug_Click(sender As Object, e As EventArgs) Handles mnuDebug.Click
         ShowTable(1)
         Dim ans = New answer
         Dim last = ""
