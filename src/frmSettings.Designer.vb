@@ -22,26 +22,26 @@ Partial Class frmSettings
   'Das Bearbeiten mit dem Code-Editor ist nicht möglich.
   <System.Diagnostics.DebuggerStepThrough()> _
   Private Sub InitializeComponent()
-    Label13 = New Label()
+    lbl_ComPorts = New Label()
     cmb_ComPort = New ComboBox()
     Label1 = New Label()
     Label2 = New Label()
-    ComboBox2 = New ComboBox()
+    cmb_Baud = New ComboBox()
     btnStart = New Button()
     Label4 = New Label()
     cmb_Address = New ComboBox()
     SuspendLayout()
     ' 
-    ' Label13
+    ' lbl_ComPorts
     ' 
-    Label13.AutoSize = True
-    Label13.Font = New Font("Segoe UI", 8.25F, FontStyle.Regular, GraphicsUnit.Point)
-    Label13.ForeColor = SystemColors.ControlDarkDark
-    Label13.Location = New Point(23, 143)
-    Label13.Name = "Label13"
-    Label13.Size = New Size(102, 13)
-    Label13.TabIndex = 25
-    Label13.Text = "(Verfügbar sind: - )"
+    lbl_ComPorts.AutoSize = True
+    lbl_ComPorts.Font = New Font("Segoe UI", 8.25F, FontStyle.Regular, GraphicsUnit.Point)
+    lbl_ComPorts.ForeColor = SystemColors.ControlDarkDark
+    lbl_ComPorts.Location = New Point(23, 143)
+    lbl_ComPorts.Name = "lbl_ComPorts"
+    lbl_ComPorts.Size = New Size(102, 13)
+    lbl_ComPorts.TabIndex = 25
+    lbl_ComPorts.Text = "(Verfügbar sind: - )"
     ' 
     ' cmb_ComPort
     ' 
@@ -70,14 +70,14 @@ Partial Class frmSettings
     Label2.TabIndex = 29
     Label2.Text = "Baudrate"
     ' 
-    ' ComboBox2
+    ' cmb_Baud
     ' 
-    ComboBox2.DropDownStyle = ComboBoxStyle.DropDownList
-    ComboBox2.FormattingEnabled = True
-    ComboBox2.Location = New Point(118, 41)
-    ComboBox2.Name = "ComboBox2"
-    ComboBox2.Size = New Size(124, 23)
-    ComboBox2.TabIndex = 28
+    cmb_Baud.DropDownStyle = ComboBoxStyle.DropDownList
+    cmb_Baud.FormattingEnabled = True
+    cmb_Baud.Location = New Point(118, 41)
+    cmb_Baud.Name = "cmb_Baud"
+    cmb_Baud.Size = New Size(124, 23)
+    cmb_Baud.TabIndex = 28
     ' 
     ' btnStart
     ' 
@@ -115,10 +115,10 @@ Partial Class frmSettings
     Controls.Add(cmb_Address)
     Controls.Add(btnStart)
     Controls.Add(Label2)
-    Controls.Add(ComboBox2)
+    Controls.Add(cmb_Baud)
     Controls.Add(Label1)
     Controls.Add(cmb_ComPort)
-    Controls.Add(Label13)
+    Controls.Add(lbl_ComPorts)
     FormBorderStyle = FormBorderStyle.FixedToolWindow
     Name = "frmSettings"
     StartPosition = FormStartPosition.CenterParent
@@ -128,11 +128,11 @@ Partial Class frmSettings
   End Sub
 
 
-  Friend WithEvents Label13 As System.Windows.Forms.Label
+  Friend WithEvents lbl_ComPorts As System.Windows.Forms.Label
   Friend WithEvents cmb_ComPort As System.Windows.Forms.ComboBox
   Friend WithEvents Label1 As System.Windows.Forms.Label
   Friend WithEvents Label2 As System.Windows.Forms.Label
-  Friend WithEvents ComboBox2 As System.Windows.Forms.ComboBox
+  Friend WithEvents cmb_Baud As System.Windows.Forms.ComboBox
   Friend WithEvents btnStart As System.Windows.Forms.Button
   Friend WithEvents Label4 As Label
   Friend WithEvents cmb_Address As ComboBox

@@ -12,10 +12,10 @@ Public Class frmSettings
 
     WatchComPorts()
 
-    ComboBox2.Items.Clear()
+    cmb_Baud.Items.Clear()
     For row As Integer = 1 To baud.Count
-      ComboBox2.Items.Add(baud(row - 1))
-      If baud(row - 1) = frmMain.Baud Then ComboBox2.SelectedIndex = row - 1
+      cmb_Baud.Items.Add(baud(row - 1))
+      If baud(row - 1) = frmMain.Baud Then cmb_Baud.SelectedIndex = row - 1
     Next row
 
     cmb_Address.Items.Clear()
@@ -55,10 +55,10 @@ Public Class frmSettings
 
   Public Delegate Sub SetText(ByVal [text] As String)
   Private Sub SetLabelText(ByVal text As String)
-    If Me.Label13.InvokeRequired Then
-      Me.Label13.Invoke(New SetText(AddressOf SetLabelText), [text])
+    If Me.lbl_ComPorts.InvokeRequired Then
+      Me.lbl_ComPorts.Invoke(New SetText(AddressOf SetLabelText), [text])
     Else
-      Me.Label13.Text = text
+      Me.lbl_ComPorts.Text = text
     End If
   End Sub
 
@@ -180,7 +180,7 @@ Public Class frmSettings
 
         btnStart.Text = "Abort"
         cmb_ComPort.Enabled = False
-        ComboBox2.Enabled = False
+        cmb_Baud.Enabled = False
         cmb_Address.Enabled = False
 
 
@@ -212,7 +212,7 @@ Public Class frmSettings
 
     btnStart.Text = "Start"
     cmb_ComPort.Enabled = True
-    ComboBox2.Enabled = True
+    cmb_Baud.Enabled = True
     cmb_Address.Enabled = True
     If AbortSearch Then                 'nothing found: the address set before the scan stays
       frmMain.Gerät.BusAddress = address
@@ -222,14 +222,14 @@ Public Class frmSettings
     Return Not AbortSearch
   End Function
 
-  Private Sub ComboBox_DropDownClosed(sender As System.Object, e As System.EventArgs) Handles cmb_ComPort.DropDownClosed, cmb_Address.DropDownClosed, ComboBox2.DropDownClosed
+  Private Sub ComboBox_DropDownClosed(sender As System.Object, e As System.EventArgs) Handles cmb_ComPort.DropDownClosed, cmb_Address.DropDownClosed, cmb_Baud.DropDownClosed
     If sender.name = cmb_ComPort.Name Then SetOnline(sender.selectedindex > 0)
     SaveSettings()
   End Sub
 
   Public Sub SetOnline(online As Boolean)
     frmMain.Online = online
-    ComboBox2.Visible = online
+    cmb_Baud.Visible = online
     cmb_Address.Visible = online
     Label2.Visible = online
     Label4.Visible = online
@@ -241,7 +241,7 @@ Public Class frmSettings
     frmMain.PortName = cmb_ComPort.SelectedItem.ToString
     Ini.SetVal("SERIAL", "COMPORT", frmMain.PortName, "")
 
-    frmMain.Baud = CInt(ComboBox2.SelectedItem.ToString)
+    frmMain.Baud = CInt(cmb_Baud.SelectedItem.ToString)
     Ini.SetVal("SERIAL", "BAUD", frmMain.Baud, "")
 
     frmMain.Gerät.BusAddress = cmb_Address.SelectedIndex + 1

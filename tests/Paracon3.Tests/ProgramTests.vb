@@ -56,7 +56,7 @@ Public Class ProgramTests
                 Dim settings = Global.Paracon3.My.MyProject.Forms.frmSettings
                 settings.Show()
                 settings.cmb_ComPort.SelectedItem = Port
-                settings.ComboBox2.SelectedIndex = 0
+                settings.cmb_Baud.SelectedIndex = 0
                 settings.cmb_Address.SelectedIndex = 4
                 settings.SaveSettings()
                 Expect("No device found.", Press("OK"))
@@ -64,7 +64,7 @@ Public Class ProgramTests
 
                 Dim again As New frmSettings
                 again.Show()
-                Assert.Equal(9600, again.ComboBox2.SelectedItem)
+                Assert.Equal(9600, again.cmb_Baud.SelectedItem)
                 Assert.Equal("Address 5", again.cmb_Address.SelectedItem)
                 Assert.Equal(Port, again.cmb_ComPort.SelectedItem)
                 Assert.Contains("FE3ADDRESS=5", File.ReadAllLines(Path.ChangeExtension(Application.ExecutablePath, ".ini")))
