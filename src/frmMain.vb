@@ -163,23 +163,23 @@ Public Class frmMain
                       "the comfort of setting the parameters is limited." + vbNewLine +
                       "Please refer to the user manual to understand the meaning of the parameters." + vbNewLine + vbNewLine +
                       "Please enter the number of parameters to operate (1..10):"
-            Dim ZPAr
+            Dim ZParCnt
             Do
                 ' Cancel or empty input gives 0 generic parameters, leaving only the setpoint row;
                 ' otherwise the loop repeats until a number from 1 to 10 is entered.
-                ZPAr = MyInputBox(txt, "-", "10")             'Nachfragen n# von Parameter
-                If ZPAr = "" Then
-                    ZPAr = 0
+                ZParCnt = MyInputBox(txt, "-", "10")             'Nachfragen n# von Parameter
+                If ZParCnt = "" Then
+                    ZParCnt = 0
                     Exit Do
                 End If
-            Loop Until IsNumeric(ZPAr) AndAlso ((ZPAr >= 1) And (ZPAr <= 10))
+            Loop Until IsNumeric(ZParCnt) AndAlso ((ZParCnt >= 1) And (ZParCnt <= 10))
 
-            For i = 1 To CInt(ZPAr)            'Add n# of ???? - Parameter
+            For i = 1 To CInt(ZParCnt)            'Add n# of ???? - Parameter
                 ZParInfo(i).Name = ""
                 ZParInfo(i).Min = 0
                 ZParInfo(i).Max = 10000
             Next
-            Gerät.ZParCnt = ZPAr
+            Gerät.ZParCnt = ZParCnt
 
             'The Global parameters are read from the AZ driver. If no driver exist, the parameters will be read still.
             GParInfo(1).Min = 0
@@ -644,8 +644,8 @@ Public Class frmMain
     ''' </summary>
     Private Sub tab_CellValidating(sender As Object, e As DataGridViewCellValidatingEventArgs) Handles tab_Global.CellValidating, tab_Zone.CellValidating
         Dim msg As String
-        Dim zpo As Integer
-        Dim TextTurQuoise As Color
+        Dim newValue As Integer
+        Dim toastColor As Color
         Dim statusText As String
 
         If Edit.Txt = "" Then Exit Sub
@@ -659,14 +659,14 @@ Public Class frmMain
         End If
 
         If msg = "" Then
-            zpo = e.FormattedValue
+            newValue = e.FormattedValue
             statusText = ""
-            TextTurQuoise = System.Drawing.Color.White
-            If (zpo > Edit.Max) Or (zpo < Edit.Min) Then
+            toastColor = System.Drawing.Color.White
+            If (newValue > Edit.Max) Or (newValue < Edit.Min) Then
                 msg = "input out of range [" & Edit.Min & ".." & Edit.Max & "]"
             Else
                 Dim cans As answer
-                Edit.Val = zpo
+                Edit.Val = newValue
                 If Edit.Zon = 0 Then            'Device Parameter changing
                     ' Mid("000000", 1, ProtLen) builds a format of ProtLen zeros, so with ProtLen
                     ' 4 the value 25 is sent as "0025"; the padding never exceeds six digits.
@@ -674,23 +674,23 @@ Public Class frmMain
                     If cans.retcode = eRetCode.OK Then
                         Gerät.GPar(Edit.Par) = Edit.Val
                         statusText = "OK"
-                        TextTurQuoise = System.Drawing.Color.Lime
+                        toastColor = System.Drawing.Color.Lime
                     Else
                         statusText = "ERROR"
-                        TextTurQuoise = System.Drawing.Color.Red
+                        toastColor = System.Drawing.Color.Red
                     End If
                 ElseIf Edit.Zon > 0 Then      'Zone Parameter changing
                     cans = Ask("K" & Format(Edit.Zon, "00") & "P" & Format(Edit.Par, "00") & "=" & Format(Edit.Val, Mid("000000", 1, Gerät.ProtLen)))
                     If cans.retcode = eRetCode.OK Then
                         statusText = "OK"
-                        TextTurQuoise = System.Drawing.Color.Lime
+                        toastColor = System.Drawing.Color.Lime
                         Gerät.ZPar(Edit.Zon, Edit.Par) = Edit.Val
                     Else
                         statusText = "ERROR"
-                        TextTurQuoise = System.Drawing.Color.Red
+                        toastColor = System.Drawing.Color.Red
                     End If
                 End If
-                ShowToast(sender.PointToScreen(sender.GetCellDisplayRectangle(e.ColumnIndex, e.RowIndex, False).location), statusText, TextTurQuoise, 1700)
+                ShowToast(sender.PointToScreen(sender.GetCellDisplayRectangle(e.ColumnIndex, e.RowIndex, False).location), statusText, toastColor, 1700)
                 If cans.retcode <> eRetCode.OK Then
                     msg = "value denied."
                 End If
@@ -811,14 +811,14 @@ Public Class frmMain
             Exit Sub
         End If
         'schreiben <TYP><Serial><yyyymmdd><hhmmss>.pc3
-        Dim FileStream = New SaveFileDialog
+        Dim dialog = New SaveFileDialog
         Dim mydate As String
         mydate = Format(Now, "yyyyMMddHHmmss")
-        FileStream.FileName = Gerät.Typ & "_" & Gerät.Serial & "_" & mydate
-        FileStream.DefaultExt = ".pc3"
-        FileStream.Filter = "Paracon recipes (.pc3)|*.pc3"
-        If FileStream.ShowDialog() = DialogResult.OK Then
-            Dim writer As New System.IO.StreamWriter(FileStream.FileName)
+        dialog.FileName = Gerät.Typ & "_" & Gerät.Serial & "_" & mydate
+        dialog.DefaultExt = ".pc3"
+        dialog.Filter = "Paracon recipes (.pc3)|*.pc3"
+        If dialog.ShowDialog() = DialogResult.OK Then
+            Dim writer As New System.IO.StreamWriter(dialog.FileName)
             writer.WriteLine("[DEVICE]")
             writer.WriteLine("TYP=" + Gerät.Typ)
             writer.WriteLine("AZ=" + Gerät.AZ.ToString)
@@ -848,29 +848,29 @@ Public Class frmMain
     ''' are kept as the device's values too, which SaveFile writes.
     ''' </summary>
     Sub LoadFile()
-        Dim FileStream = New OpenFileDialog
-        FileStream.FileName = "Document"
-        FileStream.DefaultExt = ".pc3"
-        FileStream.Filter = "Paracon Recipes (.pc3)|*.pc3"
-        Dim DidSendHead As Boolean = False
-        If FileStream.ShowDialog = DialogResult.OK Then
-            Using reader = New System.IO.StreamReader(FileStream.FileName)
-                Dim header As String
-                header = reader.ReadLine
-                header = Trim(header)
+        Dim dialog = New OpenFileDialog
+        dialog.FileName = "Document"
+        dialog.DefaultExt = ".pc3"
+        dialog.Filter = "Paracon Recipes (.pc3)|*.pc3"
+        Dim changed As Boolean = False
+        If dialog.ShowDialog = DialogResult.OK Then
+            Using reader = New System.IO.StreamReader(dialog.FileName)
+                Dim line As String
+                line = reader.ReadLine
+                line = Trim(line)
                 ' The first line must start with "[DEVICE]"; the later section headers fall through
                 ' all branches.
-                If Not header.StartsWith("[DEVICE]") Then
+                If Not line.StartsWith("[DEVICE]") Then
                     reader.Close()
                     MyMessageBox("Not a valid Paracon File", "Error",, MessageBoxIcon.Error)
                     reader.Close()
                     Exit Sub
                 End If
                 While Not reader.EndOfStream          'Check Heade
-                    header = reader.ReadLine
-                    header = Trim(header)
-                    If header.StartsWith("AZ=") Then
-                        Dim deviceNO As Integer = Split(header, "=")(1)
+                    line = reader.ReadLine
+                    line = Trim(line)
+                    If line.StartsWith("AZ=") Then
+                        Dim deviceNO As Integer = Split(line, "=")(1)
                         If Not Online Then
                             Gerät.AZ = deviceNO
                             ReadAZDriver(deviceNO)
@@ -882,10 +882,10 @@ Public Class frmMain
                             Exit While
                         End If
                     End If
-                    If header.StartsWith("TYP=") Then
-                        Gerät.Typ = Split(header, "=")(1)
-                    ElseIf header.StartsWith("KAN=") Then
-                        Dim channels As Integer = (Split(header, "=")(1))
+                    If line.StartsWith("TYP=") Then
+                        Gerät.Typ = Split(line, "=")(1)
+                    ElseIf line.StartsWith("KAN=") Then
+                        Dim channels As Integer = Split(line, "=")(1)
                         If Not Online Then
                             Gerät.ZonCnt = channels          'In case of Offline, all possible settings can be changed
                             ReDim Gerät.ZPar(Gerät.ZonCnt, Gerät.ZParCnt)
@@ -899,8 +899,8 @@ Public Class frmMain
                                          "cannot transfer parameters",, MessageBoxIcon.Warning)
                             Exit While
                         End If
-                    ElseIf header.StartsWith("PAR=") Then
-                        Dim pcnt As Integer = (Split(header, "=")(1))
+                    ElseIf line.StartsWith("PAR=") Then
+                        Dim pcnt As Integer = Split(line, "=")(1)
                         If Not Online Then
                             Gerät.ZParCnt = pcnt             'In case of Offline, all possible settings can be changed
                             ReDim Gerät.ZPar(Gerät.ZonCnt, Gerät.ZParCnt)
@@ -914,13 +914,13 @@ Public Class frmMain
                                          "cannot transfer parameters",, MessageBoxIcon.Warning)
                             Exit While
                         End If
-                    ElseIf header.StartsWith("?") Then
+                    ElseIf line.StartsWith("?") Then
                         ' Entry 0 has no protocol string and never matches; entry j is shown in grid
                         ' row j - 1.
                         For j = 0 To GParInfo.Count - 1
-                            If GParInfo(j).Prot = Split(header, ",")(0) Then
+                            If GParInfo(j).Prot = Split(line, ",")(0) Then
                                 Dim chg = GParInfo(j).Min = GParInfo(j).Max
-                                Dim a = Split(header, "=")              'Split("?ZIN=1888", "=")
+                                Dim a = Split(line, "=")              'Split("?ZIN=1888", "=")
                                 ' Offline, read-only values are taken from the file as well.
                                 If ((Gerät.GPar(j) <> a(a.Count - 1)) And (Not chg Or Not Online)) Then
                                     tab_Global.Rows(j - 1).Cells(0).Value = a(a.Count - 1)
@@ -929,16 +929,16 @@ Public Class frmMain
                                     Else
                                         Gerät.GPar(j) = a(a.Count - 1)
                                     End If
-                                    DidSendHead = True
+                                    changed = True
                                 End If
                             End If
                         Next
-                    ElseIf header.StartsWith("P") Then
+                    ElseIf line.StartsWith("P") Then
                         ' The two digits after "P" give the parameter row; the values after the last
                         ' "=" are per zone in order, and zones the recipe has no value for keep theirs.
-                        Dim j = CInt(Mid(header, 2, 2))
+                        Dim j = CInt(Mid(line, 2, 2))
                         Dim chg = ZParInfo(j).Min = ZParInfo(j).Max
-                        Dim aa = Split(header, "=")
+                        Dim aa = Split(line, "=")
                         Dim a = aa(aa.Count - 1).Split(",")              'Split("?ZIN=1888", "=")
                         If (Not chg Or Not Online) Then
                             For k = 1 To Math.Min(Gerät.ZonCnt, a.Length)
@@ -949,15 +949,15 @@ Public Class frmMain
                                     Else
                                         Gerät.ZPar(k, j) = a(k - 1)
                                     End If
-                                    DidSendHead = True
+                                    changed = True
                                 End If
                             Next
                         End If
                     End If
                 End While
-                If DidSendHead And Online Then
-                    MyMessageBox("Please use 'SEND' function to transfer changed parameters to device.", "'" + Path.GetFileName(FileStream.FileName) + "' loaded successfully.", , MessageBoxIcon.Information)
-                    btnSend.Enabled = DidSendHead
+                If changed And Online Then
+                    MyMessageBox("Please use 'SEND' function to transfer changed parameters to device.", "'" + Path.GetFileName(dialog.FileName) + "' loaded successfully.", , MessageBoxIcon.Information)
+                    btnSend.Enabled = changed
                 End If
 
                 reader.Close()
