@@ -345,8 +345,7 @@ Public Class frmMain
             ' -4711.
             Dim ans = Ask("KALP" & Format(x, "00") & "=")
             If ans.retcode = eRetCode.OK Then
-                Dim l As Integer = ans.response.Length
-                For j = 1 To l Step Gerät.ProtLen
+                For j = 1 To ans.response.Length Step Gerät.ProtLen
                     Gerät.ZPar(y, x) = Mid(ans.response, j, Gerät.ProtLen)
                     y += 1
                 Next
@@ -583,20 +582,16 @@ Public Class frmMain
     ''' </summary>
     Private Sub timUpdateProcess_Tick(sender As Object, e As EventArgs) Handles timUpdateProcess.Tick
         Static j = 0
-        Dim ans As answer
-        ans = New answer
-        ans = Ask("KAL" & ProcInfo(j + 1).Prot)
+        Dim ans = Ask("KAL" & ProcInfo(j + 1).Prot)
         If ans.retcode = eRetCode.OK Then
             Dim r As DataGridViewRow
             r = tab_Process.Rows(j)
             r.HeaderCell.Value = ProcInfo(j + 1).Name
 
             Dim x = 0
-            Dim l As Integer = ans.response.Length
-            For i = 1 To l Step Gerät.ProtLen
+            For i = 1 To ans.response.Length Step Gerät.ProtLen
                 If ProcInfo(j + 1).Prot.Contains("PSS") Then
-                    Dim mysta = Status(Mid(ans.response, i, Gerät.ProtLen))
-                    r.Cells(x).Value = mysta
+                    r.Cells(x).Value = Status(Mid(ans.response, i, Gerät.ProtLen))
                 Else
                     r.Cells(x).Value = CInt(Mid(ans.response, i, Gerät.ProtLen))
                 End If
@@ -727,8 +722,7 @@ Public Class frmMain
     ''' </summary>
     Sub HideToast()
         If lblToast.InvokeRequired Then
-            Dim d As New UpdateLabelDel(AddressOf HideToast)
-            lblToast.Invoke(d)
+            lblToast.Invoke(New UpdateLabelDel(AddressOf HideToast))
         Else
             lblToast.Visible = False
 
@@ -1001,17 +995,17 @@ Public Class frmMain
         For z = 0 To Gerät.ZParCnt                                                      'Mal alle ZonPars durchgehen,..
             If ZParInfo(z).Min <> ZParInfo(z).Max Then                                  'der zu schreiben ist ???
                 For k = 1 To Gerät.ZonCnt                                               'Jetzt alle Zones rausholen...
-                    Dim tmp = tab_Zone.Rows(z).Cells(k - 1)
-                    If tmp.Style.BackColor = System.Drawing.Color.Yellow Or
-                        tmp.Style.BackColor = System.Drawing.Color.Red Then             'Verändert oder vorhergehend nicht ok
-                        Dim v = CInt(tab_Zone.Rows(z).Cells(k - 1).Value)
+                    Dim cell = tab_Zone.Rows(z).Cells(k - 1)
+                    If cell.Style.BackColor = System.Drawing.Color.Yellow Or
+                        cell.Style.BackColor = System.Drawing.Color.Red Then             'Verändert oder vorhergehend nicht ok
+                        Dim v = CInt(cell.Value)
                         If Ask("K" & Format(k, "00") & "P" & Format(z, "00") & "=" &
                                Format(v, Mid("000000", 1, Gerät.ProtLen))).retcode = eRetCode.OK Then
                             Gerät.ZPar(k, z) = v
-                            tab_Zone.Rows(z).Cells(k - 1).Style.BackColor = If(z And 1, Color.LightGray, Color.White)
+                            cell.Style.BackColor = If(z And 1, Color.LightGray, Color.White)
                         Else
                             NoError = False
-                            tab_Zone.Rows(z).Cells(k - 1).Style.BackColor = System.Drawing.Color.Red
+                            cell.Style.BackColor = System.Drawing.Color.Red
                         End If
                     End If
                 Next
@@ -1019,19 +1013,18 @@ Public Class frmMain
         Next
         For z = 1 To Gerät.GParCnt                                                          'Mal alle GPars durchgehen,..
             If GParInfo(z).Min <> GParInfo(z).Max Then                                      'der zu schreiben ist ???
-                Dim tmp = tab_Global.Rows(z - 1).Cells(0)
-                If tmp.Style.BackColor = System.Drawing.Color.Yellow Or
-                   tmp.Style.BackColor = System.Drawing.Color.Red Then                      'Verändert oder vorhergehend nicht ok
-                    Dim v = CInt(tmp.Value)
+                Dim cell = tab_Global.Rows(z - 1).Cells(0)
+                If cell.Style.BackColor = System.Drawing.Color.Yellow Or
+                   cell.Style.BackColor = System.Drawing.Color.Red Then                      'Verändert oder vorhergehend nicht ok
+                    Dim v = CInt(cell.Value)
                     If Ask(GParInfo(z).Prot & "=" & Format(v, Mid("000000", 1, Gerät.ProtLen))).retcode = eRetCode.OK Then
                         Gerät.GPar(z) = v
-                        tmp.Style.BackColor = If((z - 1) And 1, Color.LightGray, Color.White)
+                        cell.Style.BackColor = If((z - 1) And 1, Color.LightGray, Color.White)
                     Else
-                        tmp.Style.BackColor = System.Drawing.Color.Red
+                        cell.Style.BackColor = System.Drawing.Color.Red
                         NoError = False
                     End If
                 End If
-                tmp = Nothing
             End If
         Next
         ' Send stays enabled only while some value failed; frmMain_Closing uses this as the flag
@@ -1048,12 +1041,11 @@ Public Class frmMain
     ''' </summary>
     Private Sub mnuDebug_Click(sender As Object, e As EventArgs) Handles mnuDebug.Click
         ShowTable(1)
-        Dim ans = New answer
         Dim last = ""
         While (True)
             Dim txt = MyInputBox(last, "Enter FE3 - Command:", "")
             If txt = "" Then Exit While
-            ans = Ask(txt)
+            Dim ans = Ask(txt)
             last = "Last request: " & txt & vbCrLf &
                    "Last response: " & ans.response & " {" & [Enum].GetName(GetType(eRetCode), ans.retcode) & "}"
         End While

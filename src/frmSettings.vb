@@ -39,7 +39,6 @@ Public Class frmSettings
   End Sub
 
   Public Sub ListSerialPortNames(pn As List(Of String))
-    Dim pnn = frmMain.PortName
     Dim row As Integer
     cmb_ComPort.Items.Clear()
     If pn.Count = 0 Then
