@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>The jobs that talk to the stand-in controller (stubs/FE3Controller) on Port.</summary>
+''' <summary>What talks to the stand-in controller (stubs/FE3Controller) on Port.</summary>
 Public Class DeviceTests
     <Fact>
     Sub Connect_downloads_the_driver_and_receives_all_parameters()
